@@ -66,7 +66,7 @@ Module Module1
 
                 .WriteString(20, 497, "You can embed images in forms. Every time you call the form, the image will draw to. ")
                 .WriteString(20, 487, "Hosting images in forms is more efficient than placing them in the document.")
-                Dim PSImg1 As New PSWriteNetLib.PSImage(Application.StartupPath & "\flowers.jpg", "flowers")
+                Dim PSImg1 As New PSWriteNetLib.PSImage(IO.Path.Combine(Application.StartupPath, "flowers.jpg"), "flowers")
                 ' The image position is given in the form's own coordinates, inside the
                 ' bounding box above.
                 .WriteImage(PSImg1, New PSWriteNetLib.PointS(38, 25))
@@ -143,13 +143,13 @@ Module Module1
             ' at 580, the outline one at 555 and the circles at 525.
             y -= 20
             'Creates a rectangle with 1 point linewidth and miter joint. Draw filled and outline.
-            .DrawRectangle(New PointS(x, y), 200, 10, 1, PSDocument.LineJoin.mjMiter, 10, _
+            .DrawRectangle(New PointS(x, y), 200, 10, 1, PSDocument.LineJoin.Miter, 10, _
             New PSColor(0), New PSColor(&HBF))
             'Draw one not filled
             y -= 25
             ' This call is the same as the filled rectangle above but without the second
             ' color.
-            .DrawRectangle(New PointS(x, y), 200, 10, 1, PSDocument.LineJoin.mjMiter, 10, _
+            .DrawRectangle(New PointS(x, y), 200, 10, 1, PSDocument.LineJoin.Miter, 10, _
             New PSColor(0))
 
             'Draw circles
@@ -166,7 +166,7 @@ Module Module1
             "Lines are useful for creating statements and other documents. You can draw dashed and solid lines.")
             y -= 20
             'Draw solid line in black
-            .DrawSolidLine(New PointS(10, y), New PointS(.PageWidth - 30, y), 4, PSDocument.LineCap.lcSquare, _
+            .DrawSolidLine(New PointS(10, y), New PointS(.PageWidth - 30, y), 4, PSDocument.LineCap.ProjectingSquare, _
             New PSColor(0, 0, 0))
             y -= 20
             'Draw dashed line

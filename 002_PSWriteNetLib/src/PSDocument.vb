@@ -36,6 +36,7 @@ Public Class PSDocument
       B4
       EightPointFivex13
       ISOB4
+      NONE
    End Enum
 
    ''' <summary>
@@ -732,7 +733,7 @@ Public Class PSDocument
       ' keeps the previous dimensions.
       With Me
          Select Case .mPaperSize
-            Case PaperSize.Letter
+            Case PaperSize.Letter, PaperSize.NONE
                .mPageWidth = 612
                .mPageHeight = 792
             Case PaperSize.Legal
@@ -1940,7 +1941,7 @@ Public Class PSDocument
    ''' <param name="addXSpacing">The character spacing adjustment.</param>
    ''' <param name="addYSpacing">The Word spacing adjustment.</param>
    ''' <remarks></remarks>
-   Public Sub WriteString(ByVal xPos As Single, ByVal yPos As Single, ByVal [str] As String, ByVal fontSz As Single, ByVal commonFontName As String, ByVal addXSpacing As Single, ByVal addYSpacing As Single)
+   Public Sub WriteString(ByVal xPos As Single, ByVal yPos As Single, ByVal [str] As String, ByVal fontSz As Single, ByVal commonFontName As String, ByVal addXSpacing As Single, Optional ByVal addYSpacing As Single = 0)
       If mDocInProgress = False Then
          Throw New NotSupportedException("Write operations can only be carried out after calling StartDoc().")
       End If
