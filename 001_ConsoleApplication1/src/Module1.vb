@@ -42,9 +42,9 @@ Module Module1
             'Name of form
             Dim PSF As PSWriteNetLib.PSForm
             ' The form is registered under the name "test", which WriteForm on page two uses
-            ' to draw it. Its 612 by 792 point bounding box is US Letter at 72 points per
-            ' inch.
-            PSF = New PSWriteNetLib.PSForm(MyDoc, "test", New PSWriteNetLib.BoundingBox(New PointS(0, 0), 612, 792))
+            ' to draw it. Its bounding box, 792 points high and 612 wide, is US Letter at 72
+            ' points per inch.
+            PSF = New PSWriteNetLib.PSForm(MyDoc, "test", New PSWriteNetLib.BoundingBox(New PointS(0, 0), 792, 612))
             With PSF
 
                 .WriteString(80, 740, "Using A Cached PostScript Form Object", 18, "header")
@@ -186,7 +186,7 @@ Module Module1
 
 
             'We'll pass in a GIF from a file
-            Dim PSImg As New PSImage(Application.StartupPath & "\geek.gif", "geek")
+            Dim PSImg As New PSImage(IO.Path.Combine(Application.StartupPath, "geek.gif"), "geek")
 
             'Pass a relative point to the document. WriteImage will determine how wide and high the 
             'image is and place it below the point. Note that the image is 72 DPI, so no

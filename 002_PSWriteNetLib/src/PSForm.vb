@@ -578,9 +578,9 @@ Public Class PSForm
                                          ByVal lineInkColor As PSColor, _
                                          ByVal fillInkColor As PSColor)
 
-        If Me.Initialized = False Then Throw New NotSupportedException( _
+        If Me.Initialized = True Then Throw New NotSupportedException( _
                "Form drawing operations can only be carried out " & _
-               "after calling StartDoc().")
+               "before calling StartDoc().")
         If lineInkColor Is Nothing Then Throw New ArgumentNullException( _
               "lineInkColor")
         If fillInkColor Is Nothing Then Throw New ArgumentNullException( _
