@@ -933,13 +933,14 @@ Public Class PSDocument
                   ' Once the limit is reached, a %%+ continuation line is started for the
                   ' remaining names.
                   .Append(vbCrLf & "%%+ font")
-                  For j = i + 1 To mCommonFonts.Count - 1
-                     fD = CType(mCommonFonts(i), FontDef)
+                  For j = i To mCommonFonts.Count - 1
+                     fD = CType(mCommonFonts(j), FontDef)
                      If Not resArr.Contains(fD.OfficialName) Then
                         .Append(" " & fD.OfficialName)
                         resArr.Add(fD.OfficialName)
                      End If
                   Next j
+                  Exit For
                End If
             Next i
          End If
@@ -957,13 +958,14 @@ Public Class PSDocument
                   End If
                Else
                   .Append(vbCrLf & "%%+ font")
-                  For k = i + 1 To mEmbeddedFonts.Count - 1
-                     fD = CType(mEmbeddedFonts(i), FontDef)
+                  For k = i To mEmbeddedFonts.Count - 1
+                     fD = CType(mEmbeddedFonts(k), FontDef)
                      If Not resArr.Contains(fD.OfficialName) Then
                         .Append(" " & fD.OfficialName)
                         resArr.Add(fD.OfficialName)
                      End If
                   Next k
+                  Exit For
                End If
             Next i
          End If
@@ -1009,13 +1011,14 @@ Public Class PSDocument
                   End If
                Else
                   .Append(vbCrLf & "%%+ font")
-                  For j = i + 1 To mEmbeddedFonts.Count - 1
-                     fD = CType(mEmbeddedFonts(i), FontDef)
+                  For j = i To mEmbeddedFonts.Count - 1
+                     fD = CType(mEmbeddedFonts(j), FontDef)
                      If Not resArr.Contains(fD.OfficialName) Then
                         .Append(" " & fD.OfficialName)
                         resArr.Add(fD.OfficialName)
                      End If
                   Next j
+                  Exit For
                End If
             Next i
          End If
