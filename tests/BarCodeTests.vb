@@ -21,8 +21,7 @@ Public Class BarCodeTests
         Dim page As Byte()() = RenderPages(doc.PSOutputFileName, 300)(0)
         Dim heights As New List(Of Integer)
         Dim inBar As Boolean = False
-        For x As Integer = 0 To page(0).Length - 1
-            Dim dark As Integer = page.Count(Function(row) row(x) < 128)
+        For Each dark As Integer In Enumerable.Range(0, page(0).Length).Select(Function(x) page.Count(Function(row) row(x) < 128))
             If dark > 0 AndAlso Not inBar Then heights.Add(dark)
             If dark > 0 Then heights(heights.Count - 1) = Math.Max(heights.Last(), dark)
             inBar = dark > 0
@@ -37,14 +36,17 @@ Public Class BarCodeTests
     Sub OnlyTwelveDigitsAreAccepted()
         Dim doc As PSDocument = NewDocument()
         Dim form As New PSForm(doc, "f", New BoundingBox(New PointS(0, 0), 10, 10))
-        For Each bad As String In {"12345", "1234567890123", "12345678901a"}
+        Dim badValues As String() = {"12345", "1234567890123", "12345678901a"}
+        For i As Integer = 0 To badValues.Length - 1
+            Dim bad As String = badValues(i)
             Assert.Throws(Of ArgumentException)(Sub() form.WritePostNetBarCode(New PointS(0, 0), 20, bad))
         Next
         form.WritePostNetBarCode(New PointS(0, 0), 20, " 123456789012 ")
         doc.PSForms.Add(form)
         StartDocument(doc)
         doc.StartPage()
-        For Each bad As String In {"12345", "1234567890123", "12345678901a"}
+        For i As Integer = 0 To badValues.Length - 1
+            Dim bad As String = badValues(i)
             Assert.Throws(Of ArgumentException)(Sub() doc.WritePostNetBarCode(New PointS(0, 0), 20, bad))
         Next
         doc.WritePostNetBarCode(New PointS(0, 0), 20, " 210987654321 ")
