@@ -21,7 +21,7 @@ Public Class FontTests
 
         Assert.Contains("%%DocumentNeededResources:  font Helvetica-Bold Courier FileFont TextFont SameFont" & vbLf, ps)
         Assert.Contains("%%DocumentSuppliedResources:  font FileFont TextFont SameFont" & vbLf, ps)
-        Assert.Contains("%%BeginResource: font FileFont" & vbLf & "/FileFont /Helvetica findfont definefont pop" & vbLf & vbLf & "%%EndResource", ps)
+        Assert.Contains("%%BeginResource: font FileFont" & vbLf & "/FileFont /Helvetica findfont definefont pop" & vbLf & "%%EndResource", ps)
         Assert.Contains("%%BeginResource: font TextFont" & vbLf & "% kept comment" & vbLf & "/TextFont", ps)
         Assert.Contains("(a) 10 20 /Helvetica-Bold 12 SF", ps)
         Assert.Contains("(b) 10 40 /FileFont 10 SF", ps)

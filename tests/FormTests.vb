@@ -80,22 +80,22 @@ Public Class FormTests
         Assert.True(page(page.Length - 3)(3) < 128)
     End Sub
 
-    <Fact>
+    <Fact, CommaDecimals>
     Sub ScaleMatrixAndRemovedInstructionsShapeThePaintProc()
         Dim ps As String = WriteOnePage(Nothing,
             Sub(d)
-                Dim form As New PSForm(d, "scaled", Box())
+                Dim form As New PSForm(d, "scaled", New BoundingBox(New PointS(0.5, 0), 100, 200))
                 form.WriteRaw("% removed")
                 form.RemoveAllDrawingInstructions()
                 form.WriteRaw("% kept")
                 form.ScaleForm(2, 0.5)
                 form.ScaleForm(0.5, 2)
-                form.TransformationMatrix = New TMatrix(1, 0, 0, 1, 10, 20)
+                form.TransformationMatrix = New TMatrix(1, 0, 0, 1, 10.5, 20)
                 Assert.Throws(Of ArgumentNullException)(Sub() form.TransformationMatrix = Nothing)
                 d.PSForms.Add(form)
             End Sub)
 
-        Assert.Contains("/Matrix [1 0 0 1 10 20]", ps)
+        Assert.Contains("/BBox [0.5 0 200 100]" & vbLf & "   /Matrix [1 0 0 1 10.5 20]", ps)
         Assert.Contains("/ostate save def" & vbLf & "       0.5 2 scale" & vbLf & "% kept" & vbLf, ps)
         Assert.DoesNotContain("% removed", ps)
         Assert.DoesNotContain("2 0.5 scale", ps)

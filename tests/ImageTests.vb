@@ -13,13 +13,14 @@ Public Class ImageTests
         Return picture
     End Function
 
-    <Fact>
+    <Fact, CommaDecimals>
     Sub ImagesFromAFileAndFromABitmapArePlacedWithTheirData()
         Dim fromFile As New PSImage(SaveRedBluePicture(".png", Imaging.ImageFormat.Png), "pic")
         Dim b As New Bitmap(1, 2)
         b.SetPixel(0, 0, Color.FromArgb(0, 255, 0))
         b.SetPixel(0, 1, Color.FromArgb(255, 255, 255))
         Dim fromBitmap As New PSImage(b, "bmp")
+        fromBitmap.ScaleImage(1.5, 2)
         Dim body As String = PageBody(WriteOnePage(
             Sub(d)
                 d.WriteImage(fromFile, New PointS(50, 233))
@@ -34,7 +35,7 @@ Public Class ImageTests
         Assert.Contains("/Decode [0 1 0 1 0 1]" & vbLf & "       >> image", body)
         Assert.Contains("/bmpImageData" & vbLf & "currentfile /ASCIIHexDecode filter CreateDataArray" & vbLf & "00ff00" & vbLf & "ffffff" & vbLf & ">", body)
         Assert.Contains("       10 20 translate" & vbLf, body)
-        Assert.Contains("        1 2 scale" & vbLf, body)
+        Assert.Contains("        1.5 2 scale" & vbLf, body)
         Assert.Contains("/ImageMatrix [1 0 0 -2 0 2]", body)
     End Sub
 

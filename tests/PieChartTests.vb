@@ -2,7 +2,7 @@ Public Class PieChartTests
 
     Private Shared Sub DefineShareChart(ByVal d As PSDocument)
         Dim chart As PSDocument.PieChart
-        chart.Title = "Share"
+        chart.Title = "Share (%)"
         chart.TitleFontName = "Helvetica-Bold"
         chart.TitleFontSz = 12
         chart.LabelFontName = "Helvetica"
@@ -10,11 +10,11 @@ Public Class PieChartTests
         d.DefinePieChart(chart)
     End Sub
 
-    <Fact>
+    <Fact, CommaDecimals>
     Sub SlicesAreWrittenAsFractionsAndZeroSlicesSuppressedOnRequest()
         Dim slices(2) As PSDocument.PieChartSlice
         slices(0).Label = "A" : slices(0).Percentage = 85
-        slices(1).Label = "B" : slices(1).Percentage = 15
+        slices(1).Label = "B (b)" : slices(1).Percentage = 15
         slices(2).Label = "C" : slices(2).Percentage = 0
         Dim ps As String = WriteOnePage(
             Sub(d)
@@ -26,8 +26,8 @@ Public Class PieChartTests
         Assert.Contains("/Helvetica-Bold findfont titleps scalefont setfont", ps)
         Assert.Contains("/Helvetica findfont labelps scalefont setfont", ps)
         Dim body As String = PageBody(ps)
-        Assert.Contains("%Drawing pie chart" & vbLf & "(Share) 12 10" & vbLf & "[ [(A) 0.85 ]" & vbLf & "[(B) 0.15 ]" & vbLf & "[(C) 0 ]" & vbLf & "] 440 734 50 DrawPieChart", body)
-        Assert.Contains("[ [(A) 0.85 ]" & vbLf & "[(B) 0.15 ]" & vbLf & "] 100 100 40 DrawPieChart", body)
+        Assert.Contains("%Drawing pie chart" & vbLf & "(Share \(\%\)) 12 10" & vbLf & "[ [(A) 0.85 ]" & vbLf & "[(B \(b\)) 0.15 ]" & vbLf & "[(C) 0 ]" & vbLf & "] 440 734 50 DrawPieChart", body)
+        Assert.Contains("[ [(A) 0.85 ]" & vbLf & "[(B \(b\)) 0.15 ]" & vbLf & "] 100 100 40 DrawPieChart", body)
     End Sub
 
     <Fact>

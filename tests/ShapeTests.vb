@@ -1,6 +1,6 @@
 Public Class ShapeTests
 
-    <Fact>
+    <Fact, CommaDecimals>
     Sub ShapesAreWrittenWithTheirInks()
         Dim body As String = PageBody(WriteOnePage(
             Sub(d)
@@ -60,6 +60,7 @@ Public Class ShapeTests
             Sub(d)
                 d.ChangeInk(colour)
                 colour.SetRGBColor(255, 0, 51)
+                Assert.Equal(CByte(0), colour.Gray)
                 d.ChangeInk(colour)
                 colour.SetCMYKColor(0, 255, 0, 51)
                 d.ChangeInk(colour)

@@ -103,3 +103,23 @@ Module TestSupport
     End Function
 
 End Module
+
+''' <summary>
+''' Runs a test under German formatting, whose decimal separator is a comma: every number that the
+''' test expects with a point shows that the PostScript is the same under any culture.
+''' </summary>
+Public Class CommaDecimalsAttribute
+    Inherits Sdk.BeforeAfterTestAttribute
+
+    Private saved As Globalization.CultureInfo
+
+    Public Overrides Sub Before(ByVal methodUnderTest As Reflection.MethodInfo)
+        saved = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+    End Sub
+
+    Public Overrides Sub After(ByVal methodUnderTest As Reflection.MethodInfo)
+        Threading.Thread.CurrentThread.CurrentCulture = saved
+    End Sub
+
+End Class

@@ -4,7 +4,7 @@ Public Class TextTests
         d.DefineFont("sans", "Helvetica")
     End Sub
 
-    <Fact>
+    <Fact, CommaDecimals>
     Sub EachWriteStringFormWritesItsOperator()
         Dim ps As String = WriteOnePage(
             Sub(d)

@@ -28,10 +28,10 @@ Public Class TrialTests
         doc.EndDoc()
     End Sub
 
-    <Fact>
+    <Fact, CommaDecimals>
     Sub EveryPageCarriesTheWatermarkAndFooter()
         Dim doc As PSDocument = NewDocument()
-        StartDocument(doc)
+        StartDocument(doc, pageSize:=PSDocument.PaperSize.A4)
         doc.StartPage()
         doc.EndPage()
         doc.StartPage(True, PSDocument.DocumentOrientation.Landscape)
@@ -44,8 +44,8 @@ Public Class TrialTests
             Assert.Contains("gsave" & vbLf & "/Helvetica-Bold 30 selectfont" & vbLf & "0.95 GR" & vbLf, page)
             Assert.Equal(5, page.Split({vbLf}, StringSplitOptions.None).Count(Function(l) l.EndsWith(" S") AndAlso l.StartsWith("(")))
         Next
-        Assert.Contains("0.820 GR" & vbLf & "(www.contoso-software.example) 306 10 CS" & vbLf & "grestore" & vbLf & "%EndPage: 1" & vbLf & "restore" & vbLf & "showpage", pages(0))
-        Assert.Contains("(www.contoso-software.example) 396 10 CS" & vbLf & "grestore" & vbLf & "%EndPage: 2" & vbLf & "showpage", pages(1))
+        Assert.Contains("0.820 GR" & vbLf & "(www.contoso-software.example) 297.5 10 CS" & vbLf & "grestore" & vbLf & "%EndPage: 1" & vbLf & "restore" & vbLf & "showpage", pages(0))
+        Assert.Contains("(www.contoso-software.example) 421 10 CS" & vbLf & "grestore" & vbLf & "%EndPage: 2" & vbLf & "showpage", pages(1))
     End Sub
 
 End Class

@@ -70,7 +70,7 @@ Imports System
     Protected Friend Function GetBoundingBox() As String
 
         ' Construct string which describes bounding box
-        Return "[" & mOrigin.X.ToString & " " & mOrigin.Y.ToString & " " & mWidth.ToString & " " & mHeight.ToString & "]"
+        Return "[" & mOrigin.X.ToString(CultureInfo.InvariantCulture) & " " & mOrigin.Y.ToString(CultureInfo.InvariantCulture) & " " & mWidth.ToString(CultureInfo.InvariantCulture) & " " & mHeight.ToString(CultureInfo.InvariantCulture) & "]"
 
 
     End Function

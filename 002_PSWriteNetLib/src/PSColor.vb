@@ -80,9 +80,9 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Gray() As Byte
         Get
-            ' Returns the stored field; when another model is active that field holds -1 rather
-            ' than a 0–255 component.
-            Return mGray
+            ' Returns the stored field, or 0 when another model is active and the field holds -1
+            ' rather than a 0–255 component.
+            Return Math.Max(mGray, 0)
         End Get
     End Property
 
@@ -91,7 +91,7 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Red() As Byte
         Get
-            Return mRed
+            Return Math.Max(mRed, 0)
         End Get
     End Property
 
@@ -100,7 +100,7 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Green() As Byte
         Get
-            Return mGreen
+            Return Math.Max(mGreen, 0)
         End Get
     End Property
 
@@ -109,7 +109,7 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Blue() As Byte
         Get
-            Return mBlue
+            Return Math.Max(mBlue, 0)
         End Get
     End Property
 
@@ -118,7 +118,7 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Cyan() As Byte
         Get
-            Return mCyan
+            Return Math.Max(mCyan, 0)
         End Get
     End Property
 
@@ -127,7 +127,7 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Magenta() As Byte
         Get
-            Return mMagenta
+            Return Math.Max(mMagenta, 0)
         End Get
     End Property
 
@@ -136,7 +136,7 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Yellow() As Byte
         Get
-            Return mYellow
+            Return Math.Max(mYellow, 0)
         End Get
     End Property
 
@@ -145,7 +145,7 @@ Imports System.Text
     ''' </summary>
     Public ReadOnly Property Black() As Byte
         Get
-            Return mBlack
+            Return Math.Max(mBlack, 0)
         End Get
     End Property
 
@@ -228,19 +228,19 @@ Imports System.Text
                 ' A zero component skips the division and leaves the Single at its default of 0,
                 ' which prints as "0".
                 If .mGray > 0 Then tmpGray = CSng(Math.Round(mGray / 255, 4))
-                sb.Append(tmpGray.ToString & " GR" & vbCrLf)
+                sb.Append(tmpGray.ToString(CultureInfo.InvariantCulture) & " GR" & vbCrLf)
             ElseIf .mRed >= 0 Or .mGreen >= 0 Or .mBlue >= 0 Then
                 If .mRed > 0 Then tmpRed = CSng(Math.Round(mRed / 255, 4))
                 If .mGreen > 0 Then tmpGreen = CSng(Math.Round(mGreen / 255, 4))
                 If .mBlue > 0 Then tmpBlue = CSng(Math.Round(mBlue / 255, 4))
-                sb.Append(tmpRed.ToString & " " & tmpGreen.ToString & " " & tmpBlue.ToString & " CL" & vbCrLf)
+                sb.Append(tmpRed.ToString(CultureInfo.InvariantCulture) & " " & tmpGreen.ToString(CultureInfo.InvariantCulture) & " " & tmpBlue.ToString(CultureInfo.InvariantCulture) & " CL" & vbCrLf)
             ' Reached only when gray and all three RGB fields are still -1.
             ElseIf .mCyan >= 0 Or .mMagenta >= 0 Or .mYellow >= 0 Or .mBlack >= 0 Then
                 If .mCyan > 0 Then tmpCyan = CSng(Math.Round(mCyan / 255, 4))
                 If .mMagenta > 0 Then tmpMagenta = CSng(Math.Round(mMagenta / 255, 4))
                 If .mYellow > 0 Then tmpYellow = CSng(Math.Round(mYellow / 255, 4))
                 If .mBlack > 0 Then tmpBlack = CSng(Math.Round(mBlack / 255, 4))
-                sb.Append(tmpCyan.ToString & " " & tmpMagenta.ToString & " " & tmpYellow.ToString & " " & tmpBlack.ToString & " CM" & vbCrLf)
+                sb.Append(tmpCyan.ToString(CultureInfo.InvariantCulture) & " " & tmpMagenta.ToString(CultureInfo.InvariantCulture) & " " & tmpYellow.ToString(CultureInfo.InvariantCulture) & " " & tmpBlack.ToString(CultureInfo.InvariantCulture) & " CM" & vbCrLf)
             End If
         End With
 

@@ -205,13 +205,12 @@ Public Class PSDocument
 
    ''' <summary>
    ''' Only the directory part of the path is checked, and the file itself is not created until
-   ''' StartDoc opens the StreamWriter. A bare file name such as "out.ps" has an empty directory
-   ''' part, Directory.Exists returns False for it, and so it throws the same exception as an
-   ''' empty argument. Pass a full or relative path that includes an existing folder.
+   ''' StartDoc opens the StreamWriter. A relative path, such as the bare file name "out.ps", is
+   ''' taken from the current directory; an empty argument throws.
    ''' </summary>
    Public Sub New(ByVal outputFilePathAndName As String)
       If Not outputFilePathAndName = "" Then
-         If Directory.Exists(Path.GetDirectoryName(outputFilePathAndName)) Then
+         If Directory.Exists(Path.GetDirectoryName(Path.GetFullPath(outputFilePathAndName))) Then
             mFilePath = outputFilePathAndName
          Else
             Throw New System.IO.DirectoryNotFoundException("Cannot locate the directory in " & outputFilePathAndName & ". Please use a valid directory path.")
@@ -576,7 +575,7 @@ Public Class PSDocument
          With sb
             .Append(vbCrLf & "%%BeginResource: form " & psf.FormName & vbCrLf)
             ' A file-backed form whose file is missing throws at StartDoc time. By then the
-            ' header and earlier prolog sections are already in the open file.
+            ' header and earlier prolog sections are already in the file, which StartDoc closes.
             If Not psf.EmbeddedEPSFileName = "" Then
                If File.Exists(psf.EmbeddedEPSFileName) Then
                   .Append("%%Title: (Embedded EPS Form " & psf.FormName & ")" & vbCrLf)
@@ -1278,16 +1277,23 @@ Public Class PSDocument
             .mStream.WriteLine("%%EndResource")
          End If
 
-         'Embed our resource fonts.
-         .EmbedResourceFonts()
-         'Embed our PFA files.
-         .EmbedPFAFiles()
+         Try
+            'Embed our resource fonts.
+            .EmbedResourceFonts()
+            'Embed our PFA files.
+            .EmbedPFAFiles()
 
-         'Write all image accqisition procedures.
-         .WriteImageAccquisitionProcs()
+            'Write all image accqisition procedures.
+            .WriteImageAccquisitionProcs()
 
-         'Dump the Form PostScript code into the document
-         If Not .mForms Is Nothing Then .WritePSFormsCode()
+            'Dump the Form PostScript code into the document
+            If Not .mForms Is Nothing Then .WritePSFormsCode()
+         Catch
+            ' A PFA or EPS file that has gone missing, or a form without drawing code, ends
+            ' StartDoc here; the file is closed so that it is not left open and locked.
+            .mStream.Close()
+            Throw
+         End Try
 
          'end prolog
          .mStream.WriteLine("%%EndProlog")
@@ -1427,7 +1433,7 @@ Public Class PSDocument
          .WriteLine("0.820 GR")
          ' The footer is centred with the CS procedure at half the page width, 10 points above
          ' the bottom edge. On portrait Letter that is x 306.
-         .WriteLine("(www.contoso-software.example) " & (mPageWidth / 2).ToString & " 10 CS")
+         .WriteLine("(www.contoso-software.example) " & (mPageWidth / 2).ToString(CultureInfo.InvariantCulture) & " 10 CS")
          .WriteLine("grestore")
       End With
       WriteCommentLine("EndPage: " & mPageCount.ToString)
@@ -1523,7 +1529,7 @@ Public Class PSDocument
          .WriteLine("        gsave")
          ' Translating first makes the image's origin the given location. The scale code and
          ' ImageMatrix then work relative to that point.
-         .WriteLine("       " & location.X.ToString & " " & location.Y.ToString & " translate")
+         .WriteLine("       " & location.X.ToString(CultureInfo.InvariantCulture) & " " & location.Y.ToString(CultureInfo.InvariantCulture) & " translate")
          .WriteLine("        gsave")
          ' The counter i lives in userdict and is reset to 0 before every image. The DataSource
          ' procedure starts reading from the first chunk of this image's array.
@@ -1657,7 +1663,7 @@ Public Class PSDocument
          ' The translate moves the origin to the location, so the form's BBox coordinates are
          ' measured from there. For example, location 72, 100 draws a form whose BBox starts at
          ' 0 0 with its corner one inch from the left and 100 points up.
-         .Append(formLocation.X.ToString & " " & formLocation.Y.ToString & " translate" & vbCrLf)
+         .Append(formLocation.X.ToString(CultureInfo.InvariantCulture) & " " & formLocation.Y.ToString(CultureInfo.InvariantCulture) & " translate" & vbCrLf)
          .Append(formName & " execform" & vbCrLf)
          .Append("grestore" & vbCrLf)
       End With
@@ -1738,13 +1744,13 @@ Public Class PSDocument
          .Append("gsave ")
          ' GetFontName throws for an undefined common name, and nothing has been written by
          ' that point.
-         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString & " selectfont ")
-         .Append("/yline " & yPos.ToString & " def ")
+         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
+         .Append("/yline " & yPos.ToString(CultureInfo.InvariantCulture) & " def ")
          .Append("(" & sb.ToString & ")" & vbCrLf)
          ' The procedure passed to BreakIntoLines shows each fitted line at xPos and yline,
          ' then lowers yline by lineHeight. With yPos 700 and lineHeight 14, the lines land at
          ' 700, 686, 672 and so on.
-         .Append(lineLen.ToString & " { " & xPos.ToString & " yline moveto show /yline yline " & lineHeight.ToString & " sub def}" & vbCrLf)
+         .Append(lineLen.ToString(CultureInfo.InvariantCulture) & " { " & xPos.ToString(CultureInfo.InvariantCulture) & " yline moveto show /yline yline " & lineHeight.ToString(CultureInfo.InvariantCulture) & " sub def}" & vbCrLf)
          .Append("BreakIntoLines grestore")
       End With
       mStream.WriteLine(pSb.ToString)
@@ -1771,7 +1777,7 @@ Public Class PSDocument
       With sb
          .Append("(")
          .Append(Me.CleanString([str]))
-         .Append(") " & xPos.ToString & " " & yPos.ToString & " S")
+         .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " S")
       End With
       ' The limit is tested against the whole command, including the parentheses, coordinates
       ' and operator. The cleaned text may therefore be somewhat shorter than 65,533
@@ -1802,10 +1808,10 @@ Public Class PSDocument
       With sb
          ' selectfont comes before the string, so this font stays current for later WriteString
          ' calls that use the current font.
-         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString & " selectfont ")
+         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
          .Append("(")
          .Append(Me.CleanString([str]))
-         .Append(") " & xPos.ToString & " " & yPos.ToString & "  CS")
+         .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & "  CS")
       End With
       If sb.ToString.Length < 65533 Then
          mStream.WriteLine(sb.ToString)
@@ -1837,7 +1843,7 @@ Public Class PSDocument
          ' An empty font name makes the call write nothing and raise no error. An unknown
          ' non-empty name makes GetFontName throw.
          If Not commonFontName = "" Then
-            .WriteLine("" & GetFontName(commonFontName) & " " & fontSz.ToString & " selectfont " & "(" & CleanString([str]) & ")" & " " & xPos.ToString & " " & yPos.ToString & " RS")
+            .WriteLine("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont " & "(" & CleanString([str]) & ")" & " " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " RS")
          End If
       End With
    End Sub
@@ -1863,7 +1869,7 @@ Public Class PSDocument
          .Append(Me.CleanString([str]))
          ' The matrix's PostScript text is passed where SF expects a size. selectfont accepts a
          ' matrix there, which allows scaled, slanted or rotated text.
-         .Append(") " & xPos.ToString & " " & yPos.ToString & " " & GetFontName(commonFontName) & " " & matrix.GetMatrix & " SF")
+         .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " " & GetFontName(commonFontName) & " " & matrix.GetMatrix & " SF")
       End With
       If sb.ToString.Length < 65533 Then
          mStream.WriteLine(sb.ToString)
@@ -1892,7 +1898,7 @@ Public Class PSDocument
          .Append("(")
          .Append(Me.CleanString([str]))
          ' The font is selected inside SF, so it also stays current after this line.
-         .Append(") " & xPos.ToString & " " & yPos.ToString & " " & GetFontName(commonFontName) & " " & fontSz.ToString & " SF")
+         .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " " & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " SF")
       End With
       If sb.ToString.Length < 65533 Then
          mStream.WriteLine(sb.ToString)
@@ -1919,10 +1925,10 @@ Public Class PSDocument
       With sb
          ' The font is selected first, then SU shows the text and draws the underline one unit
          ' below the baseline across the text's width.
-         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString & " selectfont ")
+         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
          .Append("(")
          .Append(Me.CleanString([str]))
-         .Append(") " & xPos.ToString & " " & yPos.ToString & " SU")
+         .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " SU")
       End With
       If sb.ToString.Length < 65533 Then
          mStream.WriteLine(sb.ToString)
@@ -1951,15 +1957,15 @@ Public Class PSDocument
 
       Dim sb As New System.Text.StringBuilder
       With sb
-         .Append(addXSpacing.ToString)
+         .Append(addXSpacing.ToString(CultureInfo.InvariantCulture))
          .Append(" ")
-         .Append(addYSpacing.ToString)
+         .Append(addYSpacing.ToString(CultureInfo.InvariantCulture))
          .Append(" (")
          .Append(Me.CleanString([str]))
          ' SFAJ ends in ashow, which adds addXSpacing to every glyph's horizontal advance and
          ' addYSpacing to every glyph's vertical advance. It applies to each character, not
          ' only to spaces.
-         .Append(") " & xPos.ToString & " " & yPos.ToString & " " & GetFontName(commonFontName) & " " & fontSz.ToString & " SFAJ")
+         .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " " & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " SFAJ")
       End With
       If sb.ToString.Length < 65533 Then
          mStream.WriteLine(sb.ToString)
@@ -2007,7 +2013,7 @@ Public Class PSDocument
          .Append("%Drawing pie chart" & vbCrLf)
          ' These three values are the first arguments of the DrawPieChart procedure: title
          ' string, title size and label size.
-         .Append("(" & mPieChartDefinition.Title & ") " & mPieChartDefinition.TitleFontSz.ToString & " " & mPieChartDefinition.LabelFontSz.ToString & vbCrLf)
+         .Append("(" & CleanString(mPieChartDefinition.Title) & ") " & mPieChartDefinition.TitleFontSz.ToString & " " & mPieChartDefinition.LabelFontSz.ToString & vbCrLf)
          .Append("[ ")
 
          ' With suppression on, only slices above zero are written, which also drops negative
@@ -2016,19 +2022,19 @@ Public Class PSDocument
          If suppressZeroPercentSlices = True Then
             For Each pcs As PieChartSlice In slices
                If pcs.Percentage > 0 Then
-                  .Append("[(" & pcs.Label & ") " & (pcs.Percentage / 100).ToString & " ]" & vbCrLf)
+                  .Append("[(" & CleanString(pcs.Label) & ") " & (pcs.Percentage / 100).ToString(CultureInfo.InvariantCulture) & " ]" & vbCrLf)
                End If
             Next
          Else
             For Each pcs As PieChartSlice In slices
-               .Append("[(" & pcs.Label & ") " & (pcs.Percentage / 100).ToString & " ]" & vbCrLf)
+               .Append("[(" & CleanString(pcs.Label) & ") " & (pcs.Percentage / 100).ToString(CultureInfo.InvariantCulture) & " ]" & vbCrLf)
             Next
          End If
 
          ' The line ends with the centre and radius and calls the prolog procedure. Percentages
          ' are not checked against 100, and wedges follow each other from 0 degrees. Slices
          ' totalling 80 therefore leave a 72 degree gap.
-         .Append("] " & center.X.ToString & " " & center.Y.ToString & " " & chartRadius.ToString & " DrawPieChart" & vbCrLf)
+         .Append("] " & center.X.ToString(CultureInfo.InvariantCulture) & " " & center.Y.ToString(CultureInfo.InvariantCulture) & " " & chartRadius.ToString(CultureInfo.InvariantCulture) & " DrawPieChart" & vbCrLf)
       End With
 
       Me.mStream.Write(sb.ToString)
@@ -2064,10 +2070,10 @@ Public Class PSDocument
          .Append("newpath ")
 
          'Setup line width.
-         .Append(lineWidth.ToString & " setlinewidth ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
 
          'setup circle
-         .Append(center.X.ToString & " " & center.Y.ToString & " " & radius.ToString & " 0 360 arc ")
+         .Append(center.X.ToString(CultureInfo.InvariantCulture) & " " & center.Y.ToString(CultureInfo.InvariantCulture) & " " & radius.ToString(CultureInfo.InvariantCulture) & " 0 360 arc ")
          .Append("stroke ")
          .Append("grestore")
       End With
@@ -2104,10 +2110,10 @@ Public Class PSDocument
          .Append("newpath ")
 
          'Setup line width.
-         .Append(lineWidth.ToString & " setlinewidth ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
 
          'setup circle
-         .Append(center.X.ToString & " " & center.Y.ToString & " " & radius.ToString & " 0 360 arc ")
+         .Append(center.X.ToString(CultureInfo.InvariantCulture) & " " & center.Y.ToString(CultureInfo.InvariantCulture) & " " & radius.ToString(CultureInfo.InvariantCulture) & " 0 360 arc ")
          ' Filling inside gsave and grestore keeps the path for the stroke and restores the
          ' line colour. The fill therefore never hides the outline.
          If Not fillInkColor Is Nothing Then
@@ -2154,7 +2160,7 @@ Public Class PSDocument
          Else
             Throw New ArgumentNullException("lineInkColor")
          End If
-         .Append(lineWidth.ToString & " setlinewidth ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
          Select Case join
             Case LineJoin.Miter
                .Append("0 setlinejoin ")
@@ -2163,15 +2169,15 @@ Public Class PSDocument
             Case LineJoin.Bevel
                .Append("2 setlinejoin ")
          End Select
-         .Append(miterLimit.ToString & " setmiterlimit ")
+         .Append(miterLimit.ToString(CultureInfo.InvariantCulture) & " setmiterlimit ")
          .Append("newpath ")
          ' The path starts at the lower-left corner and runs right, up and back left. closepath
          ' adds the left edge. With start 100, 200, width 50 and height 30, the corners are
          ' 100,200, 150,200, 150,230 and 100,230.
-         .Append(startPoint.X & " " & startPoint.Y & " moveto ")
-         .Append(width.ToString & " 0 rlineto ")
-         .Append("0 " & height.ToString & " rlineto ")
-         .Append(width.ToString & " neg 0 rlineto ")
+         .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & " moveto ")
+         .Append(width.ToString(CultureInfo.InvariantCulture) & " 0 rlineto ")
+         .Append("0 " & height.ToString(CultureInfo.InvariantCulture) & " rlineto ")
+         .Append(width.ToString(CultureInfo.InvariantCulture) & " neg 0 rlineto ")
          .Append("closepath ")
          .Append("stroke ")
          .Append("grestore")
@@ -2210,7 +2216,7 @@ Public Class PSDocument
          Else
             Throw New ArgumentNullException("lineInkColor")
          End If
-         .Append(lineWidth.ToString & " setlinewidth ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
          Select Case join
             Case LineJoin.Miter
                .Append("0 setlinejoin ")
@@ -2219,12 +2225,12 @@ Public Class PSDocument
             Case LineJoin.Bevel
                .Append("2 setlinejoin ")
          End Select
-         .Append(miterLimit.ToString & " setmiterlimit ")
+         .Append(miterLimit.ToString(CultureInfo.InvariantCulture) & " setmiterlimit ")
          .Append("newpath ")
-         .Append(startPoint.X & " " & startPoint.Y & " moveto ")
-         .Append(width.ToString & " 0 rlineto ")
-         .Append("0 " & height.ToString & " rlineto ")
-         .Append(width.ToString & " neg 0 rlineto ")
+         .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & " moveto ")
+         .Append(width.ToString(CultureInfo.InvariantCulture) & " 0 rlineto ")
+         .Append("0 " & height.ToString(CultureInfo.InvariantCulture) & " rlineto ")
+         .Append(width.ToString(CultureInfo.InvariantCulture) & " neg 0 rlineto ")
          .Append("closepath ")
          ' The fill is painted inside gsave and grestore before the stroke, so the path
          ' survives and the outline is drawn on top of the fill.
@@ -2276,13 +2282,13 @@ Public Class PSDocument
       Dim sb As New System.Text.StringBuilder
       With sb
          .Append("gsave ")
-         .Append(lineWidth.ToString & " setlinewidth ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
          .Append(lineInkColor.GetPostScriptCode.Replace(vbCrLf, " "))
          ' roundbox translates to startPoint before building the path, so startPoint is the
          ' lower-left corner of the box. The outer gsave and grestore undo that translation.
          ' For example, width 100 and height 40 give a path that starts and ends at 50,0
          ' relative to startPoint.
-         .Append(startPoint.X.ToString & " " & startPoint.Y.ToString & " " & width.ToString & " " & height.ToString & " " & cornerRadius.ToString & " roundbox ")
+         .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & " " & width.ToString(CultureInfo.InvariantCulture) & " " & height.ToString(CultureInfo.InvariantCulture) & " " & cornerRadius.ToString(CultureInfo.InvariantCulture) & " roundbox ")
          .Append("gsave ")
          .Append(fillInkColor.GetPostScriptCode.Replace(vbCrLf, " "))
          .Append("fill ")
@@ -2317,9 +2323,9 @@ Public Class PSDocument
       Dim sb As New System.Text.StringBuilder
       With sb
          .Append("gsave ")
-         .Append(lineWidth.ToString & " setlinewidth ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
          .Append(lineInkColor.GetPostScriptCode.Replace(vbCrLf, " "))
-         .Append(startPoint.X.ToString & " " & startPoint.Y.ToString & " " & width.ToString & " " & height.ToString & " " & cornerRadius.ToString & " roundbox ")
+         .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & " " & width.ToString(CultureInfo.InvariantCulture) & " " & height.ToString(CultureInfo.InvariantCulture) & " " & cornerRadius.ToString(CultureInfo.InvariantCulture) & " roundbox ")
          .Append("stroke ")
          .Append("grestore")
       End With
@@ -2362,9 +2368,9 @@ Public Class PSDocument
          End Select
          ' The cap applies at both ends. Round and projecting caps extend the visible line by
          ' half the line width beyond each endpoint.
-         .Append(lineWidth.ToString & " setlinewidth ")
-         .Append(startPoint.X.ToString & " " & startPoint.Y.ToString & " moveto ")
-         .Append(endPoint.X.ToString & " " & endPoint.Y.ToString & " lineto ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
+         .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & " moveto ")
+         .Append(endPoint.X.ToString(CultureInfo.InvariantCulture) & " " & endPoint.Y.ToString(CultureInfo.InvariantCulture) & " lineto ")
          .Append("stroke ")
          .Append("grestore")
       End With
@@ -2411,17 +2417,17 @@ Public Class PSDocument
          ' With equal on and off lengths, a one-element array is enough, because PostScript
          ' reuses it for the gap. For example, 5 and 5 produce [5] 0 setdash.
          If dashOn = dashOff Then
-            .Append("[" & dashOn.ToString & "] " & dashPhase.ToString & " setdash ")
+            .Append("[" & dashOn.ToString(CultureInfo.InvariantCulture) & "] " & dashPhase.ToString(CultureInfo.InvariantCulture) & " setdash ")
          Else
-            .Append("[" & dashOn.ToString & " " & dashOff.ToString & "] " & dashPhase.ToString & " setdash ")
+            .Append("[" & dashOn.ToString(CultureInfo.InvariantCulture) & " " & dashOff.ToString(CultureInfo.InvariantCulture) & "] " & dashPhase.ToString(CultureInfo.InvariantCulture) & " setdash ")
          End If
          ' Butt caps are forced so each dash is exactly its on length. Other caps would
          ' lengthen every dash.
          .Append("0 setlinecap ")
 
-         .Append(lineWidth.ToString & " setlinewidth ")
-         .Append(startPoint.X.ToString & " " & startPoint.Y.ToString & " moveto ")
-         .Append(endPoint.X.ToString & " " & endPoint.Y.ToString & " lineto ")
+         .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
+         .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & " moveto ")
+         .Append(endPoint.X.ToString(CultureInfo.InvariantCulture) & " " & endPoint.Y.ToString(CultureInfo.InvariantCulture) & " lineto ")
          .Append("stroke grestore")
       End With
       With Me.mStream
@@ -2462,10 +2468,10 @@ Public Class PSDocument
          .Append("gsave ")
          ' Selects the bar code font that EmbedResourceFonts writes into every document's
          ' prolog.
-         .Append("/USPSBarCode " & fontSz.ToString & " selectfont ")
+         .Append("/USPSBarCode " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
          ' The trimmed digits are wrapped in slash characters inside the PostScript string.
          ' They are shown with the S procedure at the given location.
-         .Append("(/" & Trim([value]) & "/) " & location.X.ToString & " " & location.Y.ToString & " S ")
+         .Append("(/" & Trim([value]) & "/) " & location.X.ToString(CultureInfo.InvariantCulture) & " " & location.Y.ToString(CultureInfo.InvariantCulture) & " S ")
          .Append("grestore")
       End With
       With Me.mStream
@@ -2627,7 +2633,7 @@ Public Class PSDocument
                   line = oPFAFile.ReadLine()
                   'comment lines must be skipped since only the first two lines in our PFA file 
                   'should contain the font name.
-                  If Left(line, 1) <> "%" Then
+                  If line IsNot Nothing AndAlso Left(line, 1) <> "%" Then
                      ' Lines starting with a percent sign are dropped from file-based fonts.
                      ' Every other line is copied with a CRLF ending.
                      sb.Append(line & vbCrLf)

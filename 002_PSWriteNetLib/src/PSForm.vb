@@ -227,8 +227,8 @@ Public Class PSForm
               "calling StartDoc().")
         ' Each call replaces the previous scaling, so only the last width and height are kept.
         ' For example, ScaleForm(2, 0.5) stores "2 0.5 scale".
-        Me.mScaleToCode = width.ToString & " " & _
-                          height.ToString & " scale"
+        Me.mScaleToCode = width.ToString(CultureInfo.InvariantCulture) & " " & _
+                          height.ToString(CultureInfo.InvariantCulture) & " scale"
     End Sub
 
     Public Sub RemoveAllDrawingInstructions()
@@ -321,15 +321,15 @@ Public Class PSForm
         With out
             .Append("gsave ") 'Save the settings for later
             .Append(mDoc.GetFontName(commonFontName) & _
-                         " " & fontSz.ToString & " selectfont ")
-            .Append("/yline " & yPos.ToString & " def ")
+                         " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
+            .Append("/yline " & yPos.ToString(CultureInfo.InvariantCulture) & " def ")
             .Append("(" & buffer.ToString & ")" & vbCrLf)
             ' The procedure moves to xPos and the current yline, shows a line, then lowers
             ' yline by lineHeight. With yPos 700 and lineHeight 12, successive lines are shown
             ' at 700, 688, 676 and so on.
-            .Append(lineLen.ToString & " { " & _
-                          xPos.ToString & " yline moveto show " & _
-                          "/yline yline " & lineHeight.ToString & _
+            .Append(lineLen.ToString(CultureInfo.InvariantCulture) & " { " & _
+                          xPos.ToString(CultureInfo.InvariantCulture) & " yline moveto show " & _
+                          "/yline yline " & lineHeight.ToString(CultureInfo.InvariantCulture) & _
                           " sub def}" & vbCrLf)
             .Append("BreakIntoLines grestore")
         End With
@@ -353,8 +353,8 @@ Public Class PSForm
         With paintProcCode
             .Append("(")
             .Append(CleanString(str))
-            .Append(") " & xPos.ToString & " " & _
-                    yPos.ToString & " S")
+            .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & _
+                    yPos.ToString(CultureInfo.InvariantCulture) & " S")
         End With
 
         ' The test covers the whole command, not just str. With xPos 10 and yPos 20, "(" plus
@@ -385,11 +385,11 @@ Public Class PSForm
             ' Selects the font before pushing the string and coordinates, so CS receives only
             ' the text and position on the stack.
             .Append(mDoc.GetFontName(commonFontName) & " " & _
-                         fontSz.ToString & " selectfont ")
+                         fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
             .Append("(")
             .Append(CleanString(str))
-            .Append(") " & xPos.ToString & " " & _
-                    yPos.ToString & "  CS")
+            .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & _
+                    yPos.ToString(CultureInfo.InvariantCulture) & "  CS")
         End With
 
         ' Here the font name and size also count toward the length limit.
@@ -418,9 +418,9 @@ Public Class PSForm
             ' straight into the buffer.
             If commonFontName <> "" Then
                 .Append(mDoc.GetFontName(commonFontName) & _
-                             " " & fontSz.ToString & " selectfont (" & _
-                             CleanString(str) & ") " & xPos.ToString & _
-                             " " & yPos.ToString & " RS" & vbCrLf)
+                             " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont (" & _
+                             CleanString(str) & ") " & xPos.ToString(CultureInfo.InvariantCulture) & _
+                             " " & yPos.ToString(CultureInfo.InvariantCulture) & " RS" & vbCrLf)
             End If
         End With 'PaintProcCodeBuffer.
 
@@ -442,10 +442,10 @@ Public Class PSForm
             .Append(CleanString(str))
             ' Operands are pushed as text, x, y, font name and size, then SF. The font is
             ' passed as operands rather than selected beforehand as in WriteStringCN.
-            .Append(") " & xPos.ToString & " " & _
-                           yPos.ToString & " " & _
+            .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & _
+                           yPos.ToString(CultureInfo.InvariantCulture) & " " & _
                            mDoc.GetFontName(commonFontName) & _
-                           " " & fontSz.ToString & " SF")
+                           " " & fontSz.ToString(CultureInfo.InvariantCulture) & " SF")
         End With
         ' Uses the same limit as the two-argument overload, now also counting the font name
         ' and size.
@@ -474,11 +474,11 @@ Public Class PSForm
         With paintProcCode
             ' Same layout as WriteStringCN, but the command ends in SU.
             .Append(mDoc.GetFontName(commonFontName) & " " & _
-                         fontSz.ToString & " selectfont ")
+                         fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
             .Append("(")
             .Append(CleanString(str))
-            .Append(") " & xPos.ToString & " " & _
-                           yPos.ToString & " SU")
+            .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & _
+                           yPos.ToString(CultureInfo.InvariantCulture) & " SU")
         End With
         If paintProcCode.ToString.Length < 65533 Then
             mPaintProcCodeBuffer.Append(paintProcCode.ToString & vbCrLf)
@@ -508,15 +508,15 @@ Public Class PSForm
         With paintProcCode
             ' The two spacing values are pushed before the text, giving x spacing, y spacing,
             ' text, x, y, font name and size, then SFAJ.
-            .Append(addXSpacing.ToString)
+            .Append(addXSpacing.ToString(CultureInfo.InvariantCulture))
             .Append(" ")
-            .Append(addYSpacing.ToString)
+            .Append(addYSpacing.ToString(CultureInfo.InvariantCulture))
             .Append(" (")
             .Append(CleanString(str))
-            .Append(") " & xPos.ToString & " " & _
-                           yPos.ToString & " " & _
+            .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & _
+                           yPos.ToString(CultureInfo.InvariantCulture) & " " & _
                            mDoc.GetFontName(commonFontName) & _
-                           " " & fontSz.ToString & " SFAJ")
+                           " " & fontSz.ToString(CultureInfo.InvariantCulture) & " SFAJ")
         End With 'paintProcCode.
         ' The spacing values count toward the length limit as well.
         If paintProcCode.ToString.Length < 65533 Then
@@ -550,8 +550,8 @@ Public Class PSForm
             .Append(CleanString(str))
             ' matrix.GetMatrix takes the place of the font size used by the other SF overload,
             ' so the same SF procedure receives a matrix operand for the font.
-            .Append(") " & xPos.ToString & " " & _
-                           yPos.ToString & " " & _
+            .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & _
+                           yPos.ToString(CultureInfo.InvariantCulture) & " " & _
                            mDoc.GetFontName(commonFontName) & _
                            " " & matrix.GetMatrix & " SF")
         End With
@@ -588,16 +588,16 @@ Public Class PSForm
         Dim paintProcCode As New StringBuilder
         With paintProcCode
             .Append("gsave ")
-            .Append(lineWidth.ToString & " setlinewidth ") 'Set line width
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ") 'Set line width
             ' Line breaks in the color's code become spaces, so the whole group stays on one
             ' line of the buffer.
             .Append(lineInkColor.GetPostScriptCode.Replace( _
                                                        vbCrLf, " "))
             ' roundbox receives x, y, width, height and corner radius, in that order.
-            .Append(startPoint.X.ToString & " " & _
-                           startPoint.Y.ToString & " " & _
-                           width.ToString & " " & height.ToString & _
-                           " " & cornerRadius.ToString & _
+            .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                           startPoint.Y.ToString(CultureInfo.InvariantCulture) & " " & _
+                           width.ToString(CultureInfo.InvariantCulture) & " " & height.ToString(CultureInfo.InvariantCulture) & _
+                           " " & cornerRadius.ToString(CultureInfo.InvariantCulture) & _
                            " roundbox ") 'Draw the rounded rectangle.
             ' The fill runs inside its own gsave/grestore because fill consumes the current
             ' path. Restoring brings the roundbox path back for stroke, and the fill color
@@ -629,13 +629,13 @@ Public Class PSForm
         Dim paintProcCode As New StringBuilder
         With paintProcCode
             .Append("gsave ")
-            .Append(lineWidth.ToString & " setlinewidth ") 'Set line width
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ") 'Set line width
             .Append(lineInkColor.GetPostScriptCode.Replace( _
                                                         vbCrLf, " "))
-            .Append(startPoint.X.ToString & " " & _
-                           startPoint.Y.ToString & " " & _
-                           width.ToString & " " & height.ToString & _
-                           " " & cornerRadius.ToString & _
+            .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                           startPoint.Y.ToString(CultureInfo.InvariantCulture) & " " & _
+                           width.ToString(CultureInfo.InvariantCulture) & " " & height.ToString(CultureInfo.InvariantCulture) & _
+                           " " & cornerRadius.ToString(CultureInfo.InvariantCulture) & _
                            " roundbox ") 'Draw the rounded rectangle.
             ' With no fill, the path is stroked directly in the line color. The outer
             ' gsave/grestore keeps the line width and color from carrying into later
@@ -670,8 +670,8 @@ Public Class PSForm
             .Append("        gsave" & vbCrLf)
             'The instructions for the paintproc code
             'are appended to the paint procedure buffer.
-            .Append("       " & location.X.ToString & _
-                           " " & location.Y.ToString & " translate" & _
+            .Append("       " & location.X.ToString(CultureInfo.InvariantCulture) & _
+                           " " & location.Y.ToString(CultureInfo.InvariantCulture) & " translate" & _
                            vbCrLf)
             .Append("        gsave" & vbCrLf)
             ' Resets the counter i in userdict to 0, so every placement of an image reads its
@@ -734,10 +734,10 @@ Public Class PSForm
             ' The USPSBarCode font is selected inside gsave/grestore so it does not carry into
             ' later text. The digits are written between slashes inside the string and drawn
             ' with S.
-            .Append("/USPSBarCode " & fontPTSize.ToString & " selectfont ")
+            .Append("/USPSBarCode " & fontPTSize.ToString(CultureInfo.InvariantCulture) & " selectfont ")
             .Append("(/" & Trim(value) & "/) " & _
-                           location.X.ToString & " " & _
-                           location.Y.ToString & " S ")
+                           location.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                           location.Y.ToString(CultureInfo.InvariantCulture) & " S ")
             .Append("grestore")
         End With
         Me.mPaintProcCodeBuffer.Append(paintProcCode.ToString & _
@@ -764,12 +764,12 @@ Public Class PSForm
                 Throw New ArgumentNullException("lineInkColor")
             End If
             .Append("newpath ")
-            .Append(lineWidth.ToString & " setlinewidth ")
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
             ' An arc from 0 to 360 degrees around the center traces a complete circle. The
             ' newpath just before it keeps any earlier path from being stroked along with it.
-            .Append(center.X.ToString & " " & _
-                           center.Y.ToString & " " & _
-                           radius.ToString & " 0 360 arc ")
+            .Append(center.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                           center.Y.ToString(CultureInfo.InvariantCulture) & " " & _
+                           radius.ToString(CultureInfo.InvariantCulture) & " 0 360 arc ")
             .Append("stroke ")
             .Append("grestore")
         End With
@@ -794,10 +794,10 @@ Public Class PSForm
                 Throw New ArgumentNullException("lineInkColor")
             End If
             .Append("newpath ")
-            .Append(lineWidth.ToString & " setlinewidth ")
-            .Append(center.X.ToString & " " & _
-                           center.Y.ToString & " " & _
-                           radius.ToString & " 0 360 arc ")
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
+            .Append(center.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                           center.Y.ToString(CultureInfo.InvariantCulture) & " " & _
+                           radius.ToString(CultureInfo.InvariantCulture) & " 0 360 arc ")
             ' Fill runs inside gsave/grestore so the arc path survives for the stroke that
             ' follows. A null fillInkColor throws before anything is appended.
             If Not fillInkColor Is Nothing Then
@@ -834,7 +834,7 @@ Public Class PSForm
             Else
                 Throw New ArgumentNullException("lineInkColor")
             End If
-            .Append(lineWidth.ToString & " setlinewidth ")
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
             ' Enum values map to PostScript join codes 0, 1 and 2. Any other value writes no
             ' setlinejoin, leaving the join already in effect.
             Select Case join
@@ -847,16 +847,16 @@ Public Class PSForm
             End Select
             ' The miter limit is always written, even for round or bevel joins, where
             ' PostScript does not use it.
-            .Append(miterLimit.ToString & " setmiterlimit ")
+            .Append(miterLimit.ToString(CultureInfo.InvariantCulture) & " setmiterlimit ")
             .Append("newpath ")
             ' Three relative lines trace three sides, and closepath adds the fourth. Start
             ' (10, 20) with width 100 and height 50 gives corners (10, 20), (110, 20), (110,
             ' 70) and (10, 70). A negative width or height draws toward the opposite side.
-            .Append(CStr(startPoint.X) & " " & CStr(startPoint.Y) & _
+            .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & _
                         " moveto ")
-            .Append(width.ToString & " 0 rlineto ")
-            .Append("0 " & height.ToString & " rlineto ")
-            .Append(width.ToString & " neg 0 rlineto ")
+            .Append(width.ToString(CultureInfo.InvariantCulture) & " 0 rlineto ")
+            .Append("0 " & height.ToString(CultureInfo.InvariantCulture) & " rlineto ")
+            .Append(width.ToString(CultureInfo.InvariantCulture) & " neg 0 rlineto ")
             .Append("closepath ")
             .Append("stroke ")
             .Append("grestore")
@@ -884,7 +884,7 @@ Public Class PSForm
             Else
                 Throw New ArgumentNullException("lineInkColor")
             End If
-            .Append(lineWidth.ToString & " setlinewidth ")
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
             Select Case join
                 Case Is = PSDocument.LineJoin.Miter
                     .Append("0 setlinejoin ")
@@ -893,13 +893,13 @@ Public Class PSForm
                 Case Is = PSDocument.LineJoin.Bevel
                     .Append("2 setlinejoin ")
             End Select
-            .Append(miterLimit.ToString & " setmiterlimit ")
+            .Append(miterLimit.ToString(CultureInfo.InvariantCulture) & " setmiterlimit ")
             .Append("newpath ")
-            .Append(CStr(startPoint.X) & " " & CStr(startPoint.Y) & _
+            .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & startPoint.Y.ToString(CultureInfo.InvariantCulture) & _
                         " moveto ")
-            .Append(width.ToString & " 0 rlineto ")
-            .Append("0 " & height.ToString & " rlineto ")
-            .Append(width.ToString & " neg 0 rlineto ")
+            .Append(width.ToString(CultureInfo.InvariantCulture) & " 0 rlineto ")
+            .Append("0 " & height.ToString(CultureInfo.InvariantCulture) & " rlineto ")
+            .Append(width.ToString(CultureInfo.InvariantCulture) & " neg 0 rlineto ")
             .Append("closepath ")
             If Not fillInkColor Is Nothing Then
                 If Not fillInkColor Is Nothing Then
@@ -962,11 +962,11 @@ Public Class PSForm
                 Case Is = PSDocument.LineCap.ProjectingSquare
                     .Append("2 setlinecap ")
             End Select
-            .Append(lineWidth.ToString & " setlinewidth ")
-            .Append(startPoint.X.ToString & " " & _
-                          startPoint.Y.ToString & " moveto ")
-            .Append(endPoint.X.ToString & " " & _
-                        endPoint.Y.ToString & " lineto ")
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
+            .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                          startPoint.Y.ToString(CultureInfo.InvariantCulture) & " moveto ")
+            .Append(endPoint.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                        endPoint.Y.ToString(CultureInfo.InvariantCulture) & " lineto ")
             .Append("stroke ")
             .Append("grestore")
         End With
@@ -1005,20 +1005,20 @@ Public Class PSForm
             ' both on and off. For example, 3 and 3 with phase 0 give "[3] 0 setdash", while 3
             ' and 2 give "[3 2] 0 setdash".
             If dashOn = dashOff Then
-                .Append("[" & dashOn.ToString & "] " & dashPhase.ToString & _
+                .Append("[" & dashOn.ToString(CultureInfo.InvariantCulture) & "] " & dashPhase.ToString(CultureInfo.InvariantCulture) & _
                          " setdash ")
             Else
-                .Append("[" & dashOn.ToString & _
-                        " " & dashOff.ToString & "] " & dashPhase.ToString & _
+                .Append("[" & dashOn.ToString(CultureInfo.InvariantCulture) & _
+                        " " & dashOff.ToString(CultureInfo.InvariantCulture) & "] " & dashPhase.ToString(CultureInfo.InvariantCulture) & _
                         " setdash ")
             End If
             ' Butt caps keep each dash from extending past its on length.
             .Append("0 setlinecap ")
-            .Append(lineWidth.ToString & " setlinewidth ")
-            .Append(startPoint.X.ToString & " " & _
-                         startPoint.Y.ToString & " moveto ")
-            .Append(endPoint.X.ToString & " " & _
-                         endPoint.Y.ToString & " lineto ")
+            .Append(lineWidth.ToString(CultureInfo.InvariantCulture) & " setlinewidth ")
+            .Append(startPoint.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                         startPoint.Y.ToString(CultureInfo.InvariantCulture) & " moveto ")
+            .Append(endPoint.X.ToString(CultureInfo.InvariantCulture) & " " & _
+                         endPoint.Y.ToString(CultureInfo.InvariantCulture) & " lineto ")
             .Append("stroke grestore")
         End With
         mPaintProcCodeBuffer.Append(paintCode.ToString & vbCrLf)

@@ -218,16 +218,17 @@ Imports System.Drawing
         ' Check to see if the directory path exists for the output file
         If Not System.IO.Directory.Exists( _
             System.IO.Path.GetDirectoryName( _
-                outputPathAndFileName)) Then
+                System.IO.Path.GetFullPath(outputPathAndFileName))) Then
 
             Throw New DirectoryNotFoundException( _
                 "The output directory for the HexAscii file does not exist. The directory must exist prior to calling this method.")
 
         End If
 
-        Dim pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(picFile)
-
-        Dim ascii As String = ScanBitmap(pic)
+        Dim ascii As String
+        Using pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(picFile)
+            ascii = ScanBitmap(pic)
+        End Using
 
         With New System.IO.StreamWriter(outputPathAndFileName, False)
             .Write(ascii)
@@ -252,10 +253,10 @@ Imports System.Drawing
 
         End If
 
-        Dim pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(imagePathAndFileName)
-
-        Return _
-            ScanBitmap(pic)
+        Using pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(imagePathAndFileName)
+            Return _
+                ScanBitmap(pic)
+        End Using
 
     End Function
     Public Sub CreateHexAsciiImageFileC(ByVal picFile As String, ByVal outputPathAndFileName As String)
@@ -276,16 +277,17 @@ Imports System.Drawing
         ' Check to see if the directory path exists for the output file
         If Not System.IO.Directory.Exists( _
             System.IO.Path.GetDirectoryName( _
-                outputPathAndFileName)) Then
+                System.IO.Path.GetFullPath(outputPathAndFileName))) Then
 
             Throw New DirectoryNotFoundException( _
                 "The output directory for the HexAscii file does not exist. The directory must exist prior to calling this method.")
 
         End If
 
-        Dim pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(picFile)
-
-        Dim ascii As String = ScanBitmap(pic)
+        Dim ascii As String
+        Using pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(picFile)
+            ascii = ScanBitmap(pic)
+        End Using
 
         With New System.IO.StreamWriter(outputPathAndFileName, False)
             .Write(ascii)
@@ -309,14 +311,14 @@ Imports System.Drawing
 
         End If
 
-        Dim pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(imagePathAndFileName)
-
-        Return _
-            ScanBitmap(pic)
+        Using pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(imagePathAndFileName)
+            Return _
+                ScanBitmap(pic)
+        End Using
 
     End Function
     Public Sub ScaleImage(ByVal width As Single, ByVal height As Single)
-        Me.mScaleToCode = width.ToString & " " & height.ToString & " scale"
+        Me.mScaleToCode = width.ToString(CultureInfo.InvariantCulture) & " " & height.ToString(CultureInfo.InvariantCulture) & " scale"
     End Sub
     Private Sub GetHexAsciiData()
         If Me.mImageName = "" Then

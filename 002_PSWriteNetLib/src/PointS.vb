@@ -64,8 +64,9 @@ Imports System
     End Function
 
     Public Overrides Function ToString() As String
-        ' Uses Single.ToString with the current culture; for example X 1.5 and Y 20 give "1.5 20".
-        Return Me.mXloc.ToString & " " & Me.mYloc.ToString
+        ' Uses a point as the decimal separator under any culture, as PostScript does; for example
+        ' X 1.5 and Y 20 give "1.5 20".
+        Return Me.mXloc.ToString(CultureInfo.InvariantCulture) & " " & Me.mYloc.ToString(CultureInfo.InvariantCulture)
     End Function
 
 End Class

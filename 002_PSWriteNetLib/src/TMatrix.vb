@@ -44,17 +44,17 @@
         Dim sb As New System.Text.StringBuilder
         With sb
             .Append("[")
-            .Append(Me.mA.ToString)
+            .Append(Me.mA.ToString(CultureInfo.InvariantCulture))
             .Append(" ")
-            .Append(Me.mB.ToString)
+            .Append(Me.mB.ToString(CultureInfo.InvariantCulture))
             .Append(" ")
-            .Append(Me.mC.ToString)
+            .Append(Me.mC.ToString(CultureInfo.InvariantCulture))
             .Append(" ")
-            .Append(Me.mD.ToString)
+            .Append(Me.mD.ToString(CultureInfo.InvariantCulture))
             .Append(" ")
-            .Append(Me.mTx.ToString)
+            .Append(Me.mTx.ToString(CultureInfo.InvariantCulture))
             .Append(" ")
-            .Append(Me.mTy.ToString)
+            .Append(Me.mTy.ToString(CultureInfo.InvariantCulture))
             .Append("]")
         End With
         Return sb.ToString
