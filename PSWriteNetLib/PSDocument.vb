@@ -175,7 +175,7 @@ Public Class PSDocument
    Private mIsPJLJob As Boolean
 
    'PJL models
-   Private mPJLLines() As String = {"" & Chr(27) & "%-12345X@PJL JOB NAME=""PSWriteNetLib""",
+   Private mPJLLines() As String = {Chr(27) & "%-12345X@PJL JOB NAME=""PSWriteNetLib""",
                                     "@PJL COMMENT DSSC JOB NAME=""PSWriteNetLib""",
                                     "@PJL ENTER LANGUAGE = POSTSCRIPT"}
 
@@ -1055,7 +1055,7 @@ Public Class PSDocument
                ' that follows through an ASCIIHexDecode filter. That filter stops at the '>'
                ' written after the data, and def then binds the finished array to the name.
                .WriteLine("currentfile /ASCIIHexDecode filter CreateDataArray")
-               .Write(CType(pSimg, PSImage).ImageData)
+               .Write(pSimg.ImageData)
                .WriteLine(">")
                .WriteLine("def")
                .WriteLine("%%EndResource")
@@ -1304,7 +1304,7 @@ Public Class PSDocument
          ' The .NET Boolean strings True and False are lowercased because PostScript booleans
          ' are lowercase names. The dictionary is written once here for the whole document, and
          ' StartPage repeats it only when media or orientation changes.
-         .mStream.WriteLine("<< /NumCopies " & mNumberCopies.ToString & " /Duplex " & mDuplex.ToString.ToLower.ToString & " /Tumble " & mTumble.ToString.ToLower.ToString & " /PageSize[" & mPageWidth.ToString & " " & mPageHeight.ToString & "] /MediaType (" & paperSource & ") >> setpagedevice")
+         .mStream.WriteLine("<< /NumCopies " & mNumberCopies.ToString & " /Duplex " & mDuplex.ToString.ToLower & " /Tumble " & mTumble.ToString.ToLower & " /PageSize[" & mPageWidth.ToString & " " & mPageHeight.ToString & "] /MediaType (" & paperSource & ") >> setpagedevice")
          .mStream.WriteLine("%%EndSetup")
 
          ' The flag is set last. The Define methods therefore stay allowed while this method
@@ -1350,7 +1350,7 @@ Public Class PSDocument
             ' A pending paper source from ChangePaperSource is applied here, at the start of
             ' the page. This is why changing media never affects the page already in progress.
             .WriteCommentLine("Changing Paper Source: " & .mNewMedia)
-            .mStream.WriteLine("<< /NumCopies " & mNumberCopies.ToString & " /Duplex " & mDuplex.ToString.ToLower.ToString & " /Tumble " & mTumble.ToString.ToLower.ToString & " /PageSize[" & mPageWidth.ToString & " " & mPageHeight.ToString & "] /MediaType (" & mNewMedia & ") >> setpagedevice")
+            .mStream.WriteLine("<< /NumCopies " & mNumberCopies.ToString & " /Duplex " & mDuplex.ToString.ToLower & " /Tumble " & mTumble.ToString.ToLower & " /PageSize[" & mPageWidth.ToString & " " & mPageHeight.ToString & "] /MediaType (" & mNewMedia & ") >> setpagedevice")
             .mCurMedia = .mNewMedia
          End If
 
@@ -1368,7 +1368,7 @@ Public Class PSDocument
                .mStream.WriteLine("%%PageBoundingBox: 0 0 " & mPageWidth.ToString & " " & mPageHeight.ToString)
                .mStream.WriteLine("%%PageOrientation: " & orient.ToString)
                .WriteCommentLine("New Document Orientation: " & orient.ToString)
-               .mStream.WriteLine("<< /NumCopies " & mNumberCopies.ToString & " /Duplex " & mDuplex.ToString.ToLower.ToString & " /Tumble " & mTumble.ToString.ToLower.ToString & " /PageSize[" & mPageWidth.ToString & " " & mPageHeight.ToString & "] /MediaType (" & mNewMedia & ") >> setpagedevice")
+               .mStream.WriteLine("<< /NumCopies " & mNumberCopies.ToString & " /Duplex " & mDuplex.ToString.ToLower & " /Tumble " & mTumble.ToString.ToLower & " /PageSize[" & mPageWidth.ToString & " " & mPageHeight.ToString & "] /MediaType (" & mNewMedia & ") >> setpagedevice")
             End If
          End If
 
@@ -1471,8 +1471,8 @@ Public Class PSDocument
          ' When the job began with PJL lines, it is closed with the matching escape-prefixed
          ' end-of-job lines after %%EOF.
          If mIsPJLJob = True Then
-            .WriteLine("" & Chr(27) & "%-12345X@PJL EOJ")
-            .Write("" & Chr(27) & "%-12345X")
+            .WriteLine(Chr(27) & "%-12345X@PJL EOJ")
+            .Write(Chr(27) & "%-12345X")
          End If
          ' The stream is flushed and closed before the event is raised, so handlers can already
          ' read the finished file.
@@ -1744,7 +1744,7 @@ Public Class PSDocument
          .Append("gsave ")
          ' GetFontName throws for an undefined common name, and nothing has been written by
          ' that point.
-         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
+         .Append(GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
          .Append("/yline " & yPos.ToString(CultureInfo.InvariantCulture) & " def ")
          .Append("(" & sb.ToString & ")" & vbCrLf)
          ' The procedure passed to BreakIntoLines shows each fitted line at xPos and yline,
@@ -1808,7 +1808,7 @@ Public Class PSDocument
       With sb
          ' selectfont comes before the string, so this font stays current for later WriteString
          ' calls that use the current font.
-         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
+         .Append(GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
          .Append("(")
          .Append(Me.CleanString([str]))
          .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & "  CS")
@@ -1843,7 +1843,7 @@ Public Class PSDocument
          ' An empty font name makes the call write nothing and raise no error. An unknown
          ' non-empty name makes GetFontName throw.
          If Not commonFontName = "" Then
-            .WriteLine("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont " & "(" & CleanString([str]) & ")" & " " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " RS")
+            .WriteLine(GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont " & "(" & CleanString([str]) & ")" & " " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " RS")
          End If
       End With
    End Sub
@@ -1925,7 +1925,7 @@ Public Class PSDocument
       With sb
          ' The font is selected first, then SU shows the text and draws the underline one unit
          ' below the baseline across the text's width.
-         .Append("" & GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
+         .Append(GetFontName(commonFontName) & " " & fontSz.ToString(CultureInfo.InvariantCulture) & " selectfont ")
          .Append("(")
          .Append(Me.CleanString([str]))
          .Append(") " & xPos.ToString(CultureInfo.InvariantCulture) & " " & yPos.ToString(CultureInfo.InvariantCulture) & " SU")
@@ -2235,10 +2235,8 @@ Public Class PSDocument
          ' The fill is painted inside gsave and grestore before the stroke, so the path
          ' survives and the outline is drawn on top of the fill.
          If Not fillInkColor Is Nothing Then
-            If Not fillInkColor Is Nothing Then
-               .Append("gsave ")
-               .Append(fillInkColor.GetPostScriptCode.Replace(vbCrLf, " "))
-            End If
+            .Append("gsave ")
+            .Append(fillInkColor.GetPostScriptCode.Replace(vbCrLf, " "))
             .Append("fill ")
             .Append("grestore ")
          Else

@@ -258,11 +258,10 @@ Public Class PSForm
         ' the literal.
         If str.IndexOf("(") > -1 Then str = Replace(str, "(", "\(")
         If str.IndexOf(")") > -1 Then str = Replace(str, ")", "\)")
-        ' Keys.Enter has the value 13, the carriage return character. Line breaks, tabs and
-        ' form feeds are dropped outright rather than turned into spaces, so "a", CR, LF, "b"
-        ' becomes "ab".
-        If str.IndexOf(ChrW(Keys.Enter)) > -1 Then _
-           str = Replace(str, ChrW(Keys.Enter), "")
+        ' Line breaks, tabs and form feeds are dropped outright rather than turned into
+        ' spaces, so "a", CR, LF, "b" becomes "ab".
+        If str.IndexOf(vbCr) > -1 Then _
+           str = Replace(str, vbCr, "")
         If str.IndexOf(vbLf) > -1 Then str = Replace(str, vbLf, "")
         If str.IndexOf(vbTab) > -1 Then str = Replace(str, vbTab, "")
         If str.IndexOf(vbFormFeed) > -1 Then _
@@ -902,11 +901,9 @@ Public Class PSForm
             .Append(width.ToString(CultureInfo.InvariantCulture) & " neg 0 rlineto ")
             .Append("closepath ")
             If Not fillInkColor Is Nothing Then
-                If Not fillInkColor Is Nothing Then
-                    .Append("gsave ")
-                    .Append(fillInkColor.GetPostScriptCode.Replace( _
-                            vbCrLf, " "))
-                End If
+                .Append("gsave ")
+                .Append(fillInkColor.GetPostScriptCode.Replace( _
+                        vbCrLf, " "))
                 ' As with the circles, fill runs between gsave and grestore so the closed path
                 ' is still present for stroke.
                 .Append("fill ")

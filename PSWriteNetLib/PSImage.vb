@@ -254,8 +254,7 @@ Imports System.Drawing
         End If
 
         Using pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(imagePathAndFileName)
-            Return _
-                ScanBitmap(pic)
+            Return ScanBitmap(pic)
         End Using
 
     End Function
@@ -312,8 +311,7 @@ Imports System.Drawing
         End If
 
         Using pic As System.Drawing.Bitmap = New System.Drawing.Bitmap(imagePathAndFileName)
-            Return _
-                ScanBitmap(pic)
+            Return ScanBitmap(pic)
         End Using
 
     End Function

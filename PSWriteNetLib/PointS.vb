@@ -59,8 +59,7 @@ Imports System
     End Function
 
     Public Function ToPointF() As System.Drawing.PointF
-        Dim PF As New System.Drawing.PointF(Me.mXloc, Me.mYloc)
-        Return PF
+        Return New System.Drawing.PointF(Me.mXloc, Me.mYloc)
     End Function
 
     Public Overrides Function ToString() As String
