@@ -345,7 +345,7 @@ Imports System.Drawing
             Dim strRow As New System.Text.StringBuilder
 
             ' iteration variables
-            Dim dblX As Integer, dblY As Integer
+            Dim x As Integer, y As Integer
 
             ' colors
             Dim r As Short = 0
@@ -353,9 +353,9 @@ Imports System.Drawing
             Dim b As Short = 0
 
             ' start scanning pixels to create the bitmap image
-            For dblY = 0 To .Height - 1
-                For dblX = 0 To .Width - 1
-                    c = .GetPixel(dblX, dblY)
+            For y = 0 To .Height - 1
+                For x = 0 To .Width - 1
+                    c = .GetPixel(x, y)
                     ' create the red string
                     r = c.R
                     If Len(Hex(r)) = 1 Then
@@ -377,11 +377,11 @@ Imports System.Drawing
                     Else
                         strRow.Append(Hex(b))
                     End If
-                Next dblX
+                Next x
                 ascii.Append(strRow.ToString)
                 ascii.Append(vbCrLf)
                 strRow.Remove(0, strRow.Length)
-            Next dblY
+            Next y
         End With
         ' Return the string
         Return ascii.ToString.ToLower
