@@ -95,7 +95,7 @@ Module Module1
             'Start the document true value for Optimize means line wrap will be attempted
             'when strings hit page margins. False means that no string wrap will occur and
             'the string will write over the page margin when it wrtites the string.
-            .StartDoc(0, True, "Using PSWriteLib", PSWriteNetLib.PSDocument.PaperSize.NONE, _
+            .StartDoc(PSDocument.DocumentOrientation.Portrait, True, "Using PSWriteLib", PSWriteNetLib.PSDocument.PaperSize.NONE, _
                       "Plain", True, True, 1, "(Generic PostScript Device) (0) 0")
 
             x = 210
